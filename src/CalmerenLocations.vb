@@ -389,7 +389,7 @@ Partial Public Class CalmerenLocations
   End Function
 
   Public Sub Remove(ByVal location As CalmerenLocation)
-
+    InnerList.Remove(location)
   End Sub
 
   Public Sub Remove(ByVal Index As Integer)
