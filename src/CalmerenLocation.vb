@@ -87,7 +87,7 @@ Public Class CalmerenLocation
         iRecordNumber = From7Bit(frame, 3, 2)
         flags = frame(10)
         If frame(6) >= 1 And frame(6) <= 12 And frame(8) < 24 And frame(9) < 60 AndAlso _
-           frame(7) >= 1 And frame(7) <= Date.DaysInMonth(2000 + frame(5), frame(6)) Then
+           (frame(7) >= 1 And frame(7) <= Date.DaysInMonth(2000 + frame(5), frame(6))) Then
             dtDateTime = New Date(2000 + frame(5), frame(6), frame(7), frame(8), frame(9), 0)
         Else
             dtDateTime = Date.MinValue
