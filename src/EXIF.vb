@@ -2766,39 +2766,39 @@ Public Class EXIF
     Public Shared Sub RemoveGPSAttributes(ByVal img As System.Drawing.Image)
         Try
             ' Each removal has its own Try, so a tag the image lacks, which raises
-            ' ArgumentException, does not stop the remaining removals. Other exception types reach
-            ' the outer handler and are rethrown.
-            Try : img.RemovePropertyItem(PropertyTagID.GPSVersionID) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSLatitudeRef) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSLatitude) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSLongitudeRef) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSLongitude) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSAltitudeRef) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSAltitude) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSTimeStamp) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSSatellites) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSStatus) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSMeasureMode) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSDop) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSSpeedRef) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSSpeed) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSTrackRef) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSTrack) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSImgDirectionRef) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSImgDirection) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSMapDatum) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSDestLatitudeRef) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSDestLatitude) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSDestLongitudeRef) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSDestLongitude) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSDestBearingRef) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSDestBearing) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSDestDistanceRef) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSDestDistance) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSProcessingMethod) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSAreaInformation) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSDateStamp) : Catch ex As ArgumentException : End Try
-            Try : img.RemovePropertyItem(PropertyTagID.GPSDifferential) : Catch ex As ArgumentException : End Try
+            ' ArgumentException under Windows GDI+ and a GenericError Exception under libgdiplus,
+            ' does not stop the remaining removals.
+            Try : img.RemovePropertyItem(PropertyTagID.GPSVersionID) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSLatitudeRef) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSLatitude) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSLongitudeRef) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSLongitude) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSAltitudeRef) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSAltitude) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSTimeStamp) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSSatellites) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSStatus) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSMeasureMode) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSDop) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSSpeedRef) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSSpeed) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSTrackRef) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSTrack) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSImgDirectionRef) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSImgDirection) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSMapDatum) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSDestLatitudeRef) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSDestLatitude) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSDestLongitudeRef) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSDestLongitude) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSDestBearingRef) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSDestBearing) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSDestDistanceRef) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSDestDistance) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSProcessingMethod) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSAreaInformation) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSDateStamp) : Catch ex As Exception : End Try
+            Try : img.RemovePropertyItem(PropertyTagID.GPSDifferential) : Catch ex As Exception : End Try
         Catch ex As Exception
             Throw ex
         End Try
