@@ -1,7 +1,6 @@
 ' Stand-in for the AiSEXIFLib EXIF COM control, which cannot be had here. It does what EXIF.vb
 ' asks of it: ReadExifInfo keeps a JPEG's EXIF block (its APP1 "Exif" segment) and WriteExifInfo
 ' writes that block back into the named JPEG, in place of any EXIF block the file has.
-Imports System.IO
 
 Namespace AiSEXIFLib
 

@@ -1,12 +1,4 @@
-Imports Xunit
-
 Public Class AnalysisTests
-
-    Private Shared ReadOnly T0 As New Date(2026, 7, 4, 10, 0, 0)
-
-    Private Shared Function At(ByVal minutes As Integer) As Date
-        Return T0.AddMinutes(minutes)
-    End Function
 
     Private Shared Function Numbers(ByVal locations As CalmerenLocations) As String
         Return String.Join(" ", locations.InnerListNumbers())

@@ -1,5 +1,3 @@
-Imports Xunit
-
 ''' <summary>
 ''' Runs Calmeren against the D2XX stand-in (stubs/ftd2xx), whose settings are environment
 ''' variables read at each call. One logger, so these tests stay in one class and run in turn.
@@ -7,16 +5,15 @@ Imports Xunit
 Public Class DeviceTests
     Implements IDisposable
 
-    Private Shared ReadOnly T0 As New Date(2026, 7, 4, 10, 0, 0)
     Private ReadOnly records As String = IO.Path.GetTempFileName()
     Private ReadOnly logger As New Calmeren
 
     Public Sub New()
-        IO.File.WriteAllBytes(records, Join(Frame(1, T0, flags:=POWER_ON),
-                                            Frame(2, T0.AddMinutes(1), 45.5, -73.25),
-                                            Frame(3, T0.AddMinutes(2), 45.6, -73.2, speed:=40),
-                                            Frame(4, T0.AddMinutes(3), 45.7, -73.1, speed:=60),
-                                            Frame(5, T0.AddMinutes(4), 45.8, -73.0, duration:=6)))
+        IO.File.WriteAllBytes(records, Join(Frame(1, At(0), flags:=POWER_ON),
+                                            Frame(2, At(1), 45.5, -73.25),
+                                            Frame(3, At(2), 45.6, -73.2, speed:=40),
+                                            Frame(4, At(3), 45.7, -73.1, speed:=60),
+                                            Frame(5, At(4), 45.8, -73.0, duration:=6)))
         For Each name As String In {"DEVICES", "SERIAL", "FIRMWARE", "BATTERY"}
             Environment.SetEnvironmentVariable("D2XX_STUB_" & name, Nothing)
         Next

@@ -1,7 +1,3 @@
-Imports System.Drawing
-Imports System.IO
-Imports Xunit
-
 ''' <summary>
 ''' EXIF tags round-trip in memory on an image loaded from a JPEG that has EXIF. On Mono a saved
 ''' JPEG keeps no tags and a new bitmap takes none, so resizing, captions and logos are tested on

@@ -1,5 +1,3 @@
-Imports Xunit
-
 Public Class LocationTests
 
     Private Shared Function Location() As CalmerenLocation

@@ -1,13 +1,4 @@
-Imports System.IO
-Imports Xunit
-
 Public Class LocationsTests
-
-    Private Shared ReadOnly T0 As New Date(2026, 7, 4, 10, 0, 0)
-
-    Private Shared Function At(ByVal minutes As Integer) As Date
-        Return T0.AddMinutes(minutes)
-    End Function
 
     <Fact>
     Public Sub ParsesADownloadedStream()

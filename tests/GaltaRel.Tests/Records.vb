@@ -8,6 +8,11 @@ Public Module Records
     Public Const FAST_TRACK As Byte = 4
     Public Const END_OF_TRACK As Byte = 8
     Public Const NO_TEMPERATURE As Integer = 64
+    Public ReadOnly T0 As New Date(2026, 7, 4, 10, 0, 0)
+
+    Public Function At(ByVal minutes As Integer) As Date
+        Return T0.AddMinutes(minutes)
+    End Function
 
     ''' <summary>
     ''' latitude and longitude in degrees, time in UTC to the minute.
