@@ -75,9 +75,9 @@ static void reply(unsigned char command, const unsigned char *data, int count)
 static void answer(const unsigned char *frame, int length)
 {
     unsigned char data[NAME_LENGTH];
-    double firmware = atof(setting("D2XX_STUB_FIRMWARE", "6.01"));
-    time_t now = time(NULL);
-    struct tm *utc = gmtime(&now);
+    double firmware;
+    time_t now;
+    struct tm *utc;
 
     if (length < 4 || checksum(frame, length) != frame[length - 1]) {
         reply(0xA1, NULL, 0);
@@ -124,6 +124,8 @@ static void answer(const unsigned char *frame, int length)
         reply(0x8C, records[record_count - 1] + 3, RECORD - 4);
         break;
     case 0x8D:
+        now = time(NULL);
+        utc = gmtime(&now);
         data[0] = 0;
         data[1] = utc->tm_year - 100;
         data[2] = utc->tm_mon + 1;
@@ -153,6 +155,7 @@ static void answer(const unsigned char *frame, int length)
         reply(0x91, name, NAME_LENGTH);
         break;
     case 0x92:
+        firmware = atof(setting("D2XX_STUB_FIRMWARE", "6.01"));
         data[0] = (int)firmware;
         data[1] = (int)((firmware - (int)firmware) * 100 + 0.5);
         reply(0x92, data, 2);
