@@ -758,6 +758,7 @@ Partial Public Class CalmerenLocations
               'This stop is within the first stops range
               'set dates so location isn't added again
               location.setDate(New Date(1900, 1, 1))
+              duration = firstStop.Duration
             End If
             'set extra durations for all the stops to firstStop duration
             firstStop.setDuration(duration, False)

@@ -2968,7 +2968,7 @@ Public Class EXIF
 
             If sourceImageFileName = destinationImageFileName Then
                 tempFileName = My.Computer.FileSystem.GetTempFileName
-                img.Save(tempFileName, Imaging.ImageFormat.Jpeg)
+                img.Save(tempFileName, Imaging.ImageFormat.Tiff)
                 fstream.Close()
                 fstream.Dispose()
                 img.Dispose()
@@ -3094,9 +3094,9 @@ Public Class EXIF
 
             If newimage Is Nothing Then
                 ' No resize was needed, so the file is copied byte for byte and its encoding and
-                ' tags stay as they were. This runs while the source stream is still open for
-                ' shared reading.
-                System.IO.File.Copy(SourceImageFileName, DestinationImageFileName, True)
+                ' tags stay as they were; a file resized in place is left as it is. This runs while
+                ' the source stream is still open for shared reading.
+                If SourceImageFileName <> DestinationImageFileName Then System.IO.File.Copy(SourceImageFileName, DestinationImageFileName, True)
                 success = True
             Else
 
@@ -3202,8 +3202,6 @@ Public Class EXIF
 
 
         Try
-            MsgBox("Watermark")
-
             codec = GetEncoderInfo("image/jpeg")
             fstream = New FileStream(sourceImageFileName, FileMode.Open, FileAccess.Read)
             img = Bitmap.FromStream(fstream, False, False)

@@ -44,10 +44,7 @@ Module Program
 
         If args.Length > 0 Then
             Dim output As String = Path.GetFileNameWithoutExtension(args(0)) & "-captioned.jpg"
-            Using img As Image = Image.FromStream(New MemoryStream(File.ReadAllBytes(args(0)))),
-                  captioned As Image = EXIF.WatermarkImage(img, locations.First, True, EXIF.LocationWatermarkPosition.Bottom)
-                captioned.Save(output, Imaging.ImageFormat.Jpeg)
-            End Using
+            EXIF.WatermarkImage(args(0), output, locations.First, True, EXIF.LocationWatermarkPosition.Bottom)
             Console.WriteLine("Captioned: " & output)
         End If
         Return 0

@@ -1,6 +1,7 @@
 ' Stand-in for the AiSEXIFLib EXIF COM control, which cannot be had here. It does what EXIF.vb
 ' asks of it: ReadExifInfo keeps a JPEG's EXIF block (its APP1 "Exif" segment) and WriteExifInfo
-' writes that block back into the named JPEG, in place of any EXIF block the file has.
+' writes that block back into the named JPEG, in place of any EXIF block the file has. A TIFF
+' holds its tags in its own header, so it gives no block and is left as it is.
 
 Namespace AiSEXIFLib
 
@@ -11,6 +12,7 @@ Namespace AiSEXIFLib
         Public Sub ReadExifInfo(ByVal path As String)
             Dim jpeg As Byte() = File.ReadAllBytes(path)
             exifSegment = Nothing
+            If Not IsJpeg(jpeg) Then Return
             For Each segment As Byte() In Segments(jpeg)
                 If IsExif(segment) Then
                     exifSegment = segment
@@ -48,7 +50,7 @@ Namespace AiSEXIFLib
             Dim position As Integer = 2
             Dim length As Integer
 
-            If jpeg.Length < 4 OrElse jpeg(0) <> &HFF OrElse jpeg(1) <> &HD8 Then
+            If Not IsJpeg(jpeg) Then
                 Throw New InvalidDataException("Not a JPEG file.")
             End If
             Do While position + 4 <= jpeg.Length AndAlso jpeg(position) = &HFF AndAlso jpeg(position + 1) <> &HDA
@@ -59,6 +61,10 @@ Namespace AiSEXIFLib
                 position += length
             Loop
             Return list
+        End Function
+
+        Private Shared Function IsJpeg(ByVal bytes As Byte()) As Boolean
+            Return bytes.Length >= 4 AndAlso bytes(0) = &HFF AndAlso bytes(1) = &HD8
         End Function
 
         Private Shared Function IsExif(ByVal segment As Byte()) As Boolean

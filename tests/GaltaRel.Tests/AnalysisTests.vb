@@ -14,19 +14,22 @@ Public Class AnalysisTests
 
     <Fact>
     Public Sub GroupsNearbyStops()
-        ' Stop 3 lies within the thresholds of stop 2 and is merged into it; stops 5 and 6 are far
-        ' apart and more than a minute apart, so each stays.
+        ' Stop 3 lies within the thresholds of stop 2 and is merged into it; stop 6 falls within
+        ' stop 5's time and is merged, keeping stop 5's own duration; stops 5 and 7 are far apart
+        ' and more than a minute apart, so each stays.
         Dim locations As CalmerenLocations = Parse(Frame(1, At(0), 45, 7),
                                                    Frame(2, At(1), 45.5, 7, duration:=5),
                                                    Frame(3, At(7), 45.5001, 7.0001, duration:=3),
                                                    Frame(4, At(11), 45.6, 7),
                                                    Frame(5, At(12), 46, 8, duration:=2),
-                                                   Frame(6, At(20), 47, 9, duration:=2))
+                                                   Frame(6, At(13), 46, 8, duration:=1),
+                                                   Frame(7, At(20), 47, 9, duration:=2))
 
         Dim stops As CalmerenLocations = locations.GroupStops(0.001, 0.001)
 
-        Assert.Equal("1 2 4 5 6", Numbers(stops))
+        Assert.Equal("1 2 4 5 7", Numbers(stops))
         Assert.Equal(9, stops.Item(1).Duration)
+        Assert.Equal(2, stops.Item(3).Duration)
         Assert.Equal(5, locations.Item(1).Duration)
     End Sub
 

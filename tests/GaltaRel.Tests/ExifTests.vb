@@ -89,6 +89,28 @@ Public Class ExifTests
     End Sub
 
     <Fact>
+    Public Sub WritesFilesInPlace()
+        Dim copy As String = Path.GetTempFileName()
+        File.Copy(Photo, copy, True)
+        Assert.True(EXIF.ResizeImage(copy, copy, 400))
+        Assert.Equal(File.ReadAllBytes(Photo), File.ReadAllBytes(copy))
+
+        EXIF.WatermarkImage(copy, copy, Location(), True, EXIF.LocationWatermarkPosition.Bottom)
+        Using original As Bitmap = Pixels(), captioned As New Bitmap(copy)
+            Assert.NotEqual(original.GetPixel(0, 119), captioned.GetPixel(0, 119))
+        End Using
+
+        Using img As Image = Image.FromFile(Photo)
+            img.Save(copy, Imaging.ImageFormat.Tiff)
+        End Using
+        EXIF.SetGPSAttributesTIFF(copy, copy, Location())
+        Using tiff As Image = Image.FromFile(copy)
+            Assert.Equal(Imaging.ImageFormat.Tiff, tiff.RawFormat)
+        End Using
+        File.Delete(copy)
+    End Sub
+
+    <Fact>
     Public Sub CaptionsAndMarksWithALogo()
         Using img As Bitmap = Pixels(), logoImage As Image = Image.FromFile(Logo)
             Using captioned As Bitmap = CType(EXIF.WatermarkImage(img, Location(), True, EXIF.LocationWatermarkPosition.Bottom), Bitmap)
