@@ -97,7 +97,13 @@ Public Class Calmeren
 
         iDeviceHandle = ftHandle
 
-        InitializeDevice()
+        ' A failed setup step closes the handle again before the failure is thrown.
+        Try
+            InitializeDevice()
+        Catch ex As Exception
+            FT_Close(iDeviceHandle)
+            Throw ex
+        End Try
 
         ' State becomes OPEN only after every setup step in InitializeDevice succeeds. Any failure
         ' before this throws first.
@@ -406,7 +412,7 @@ Public Class Calmeren
         Dim charval As Byte
 
         'check for invalid input
-        If hours > 13 Or (hours = 12 And AddHalfHour = True) Then
+        If hours > 13 Or (hours = 13 And AddHalfHour = True) Then
             Throw New CalmerenException.InvalidParameterException
         End If
 

@@ -455,7 +455,7 @@ Public Class EXIF
             ' entry.
             num = BitConverter.ToUInt32(rational, i)
             den = BitConverter.ToUInt32(rational, i + BYTEJUMP_LONG)
-            If den = 0 Then num = 1
+            If den = 0 Then den = 1
             st &= num & "/" & den
             If i + BYTEJUMP_RATIONAL < rational.Length Then st &= " "
         Next
@@ -485,8 +485,8 @@ Public Class EXIF
                 d = 0
             Else
                 d = num / den
-                st &= d.ToString(DOUBLETYPE_FORMAT)
             End If
+            st &= d.ToString(DOUBLETYPE_FORMAT)
             If i + BYTEJUMP_RATIONAL < rational.Length Then st &= " "
         Next
 
@@ -1585,12 +1585,12 @@ Public Class EXIF
 
         propItem = img.GetPropertyItem(PropertyTagID.GPSVersionID)
 
-        ' Exactly four bytes are required. Byte 3 is printed first, to match SetGPSVersionID,
-        ' which stores major in byte 3. SetGPSVersionID(img, 2, 2, 0, 0) stores 0, 0, 2, 2, which
-        ' reads back as 2.2.0.0.
+        ' Exactly four bytes are required. Byte 0 is printed first, as the EXIF standard stores
+        ' major in byte 0. SetGPSVersionID(img, 2, 2, 0, 0) stores 2, 2, 0, 0, which reads back
+        ' as 2.2.0.0.
         If propItem.Value.Length <> 4 Then Throw New CalmerenException.InvalidSettingException("Invalid GPSVersionID")
 
-        v = CStr(propItem.Value(3)) & "." & CStr(propItem.Value(2)) & "." & CStr(propItem.Value(1)) & "." & CStr(propItem.Value(0))
+        v = CStr(propItem.Value(0)) & "." & CStr(propItem.Value(1)) & "." & CStr(propItem.Value(2)) & "." & CStr(propItem.Value(3))
 
         Return v
     End Function
@@ -1672,12 +1672,11 @@ Public Class EXIF
             propItem.Id = PropertyTagID.GPSVersionID
         End Try
 
-        ' Stored in reverse, revision in byte 0 and major in byte 3; GetGPSVersionID reads them in
-        ' the same reverse order.
-        v(0) = revision
-        v(1) = build
-        v(2) = minor
-        v(3) = major
+        ' Stored as the EXIF standard has it, major in byte 0 and revision in byte 3.
+        v(0) = major
+        v(1) = minor
+        v(2) = build
+        v(3) = revision
 
         propItem.Len = v.Length
         propItem.Type = PropertyTagType.Byte
@@ -2835,6 +2834,7 @@ Public Class EXIF
         Dim eps As System.Drawing.Imaging.EncoderParameters = New System.Drawing.Imaging.EncoderParameters(1)
         Dim codec As System.Drawing.Imaging.ImageCodecInfo = Nothing
         Dim img As Bitmap = Nothing
+        Dim imgSource As Bitmap = Nothing
         Dim enc As System.Drawing.Imaging.Encoder
         Dim tempFileName As String = ""
 
@@ -2842,6 +2842,7 @@ Public Class EXIF
             codec = GetEncoderInfo("image/jpeg")
             fstream = New FileStream(sourceImageFileName, FileMode.Open, FileAccess.Read)
             img = Bitmap.FromStream(fstream, False, False)
+            imgSource = img
             ' The caption is drawn before the logo so that its band height, left in img.Tag as a
             ' Single, can move the logo clear of it.
             If AddWatermark = True Then img = WatermarkImage(img, location, SetImgDirection, WatermarkPosition)
@@ -2909,6 +2910,10 @@ Public Class EXIF
             If Not (img Is Nothing) Then
                 img.Dispose()
             End If
+            ' The caption and logo steps replace img; the bitmap loaded from the file goes here.
+            If Not (imgSource Is Nothing) Then
+                imgSource.Dispose()
+            End If
             If tempFileName <> "" Then
                 Try
                     System.IO.File.Delete(tempFileName)
@@ -2929,6 +2934,7 @@ Public Class EXIF
         Dim eps As System.Drawing.Imaging.EncoderParameters = New System.Drawing.Imaging.EncoderParameters(1)
         Dim codec As System.Drawing.Imaging.ImageCodecInfo = Nothing
         Dim img As Bitmap = Nothing
+        Dim imgSource As Bitmap = Nothing
         Dim enc As System.Drawing.Imaging.Encoder
         Dim tempFileName As String = ""
 
@@ -2936,6 +2942,7 @@ Public Class EXIF
             codec = GetEncoderInfo("image/jpeg")
             fstream = New FileStream(sourceImageFileName, FileMode.Open, FileAccess.Read)
             img = Bitmap.FromStream(fstream, False, False)
+            imgSource = img
             If AddWatermark = True Then img = WatermarkImage(img, location, SetImgDirection, WatermarkPosition)
             If imgLogo IsNot Nothing Then
                 ' Same logo offset rules as SetGPSAttributes.
@@ -2993,6 +3000,10 @@ Public Class EXIF
             If Not (img Is Nothing) Then
                 img.Dispose()
             End If
+            ' The caption and logo steps replace img; the bitmap loaded from the file goes here.
+            If Not (imgSource Is Nothing) Then
+                imgSource.Dispose()
+            End If
             If tempFileName <> "" Then
                 Try
                     System.IO.File.Delete(tempFileName)
@@ -3021,7 +3032,7 @@ Public Class EXIF
             ' PropertyItems(0) throws out of this method.
             Try : img.SetPropertyItem(img.PropertyItems(0)) : Catch ex As Exception : End Try
 
-            ' Stored as the bytes 0, 0, 2, 2 and read back as 2.2.0.0.
+            ' Stored as the bytes 2, 2, 0, 0 and read back as 2.2.0.0.
             Try : SetGPSVersionID(img, 2, 2, 0, 0) : Catch ex As ArgumentException : End Try
             Try : SetGPSLatitude(img, location.GetGeodeticLatitude) : Catch ex As ArgumentException : End Try
             Try : SetGPSLongitude(img, location.GetGeodeticLongitude) : Catch ex As ArgumentException : End Try
@@ -3079,7 +3090,7 @@ Public Class EXIF
     Public Shared Function ResizeImage(ByVal SourceImageFileName As String, ByVal DestinationImageFileName As String, ByVal maxPixels As Integer) As Boolean
         Dim fstream As FileStream = Nothing
         Dim img As Image = Nothing
-        Dim newimage As Image
+        Dim newimage As Image = Nothing
         Dim success As Boolean = False
         Dim O As New AiSEXIFLib.ExifControl
 
@@ -3121,6 +3132,9 @@ Public Class EXIF
             End If
             If Not (img Is Nothing) Then
                 img.Dispose()
+            End If
+            If Not (newimage Is Nothing) Then
+                newimage.Dispose()
             End If
         End Try
 
@@ -3173,6 +3187,7 @@ Public Class EXIF
             graphic.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
             graphic.PixelOffsetMode = Drawing2D.PixelOffsetMode.HighQuality
             graphic.DrawImage(img, New Rectangle(0, 0, newImage.Width, newImage.Height), 0, 0, img.Width, img.Height, GraphicsUnit.Pixel)
+            graphic.Dispose()
 
             'Attach the exif properties onto the image
             For Each propItem In img.PropertyItems
@@ -3220,15 +3235,15 @@ Public Class EXIF
                 img.Dispose()
                 'Attach the exif properties onto the image
                 Try
-                    ' ExifControl errors are shown in a message box and not rethrown. On this path
-                    ' the copy over the destination is then skipped.
+                    ' ExifControl errors are shown in a message box and not rethrown. The
+                    ' captioned copy still goes over the destination.
                     Dim t As New AiSEXIFLib.ExifControl
                     t.ReadExifInfo(tempFileName)
                     t.WriteExifInfo(tempFileName)
-                    System.IO.File.Copy(tempFileName, destinationImageFileName, True)
                 Catch ex As Exception
                     MsgBox(ex.Message, MsgBoxStyle.Exclamation)
                 End Try
+                System.IO.File.Copy(tempFileName, destinationImageFileName, True)
             Else
                 imgOut.Save(destinationImageFileName, Imaging.ImageFormat.Jpeg)
                 Try
@@ -3322,6 +3337,7 @@ Public Class EXIF
                 FontSize = FontSize + 1
                 fnt = New Font("Tahoma", FontSize, FontStyle.Bold)
                 fntdims = graphic.MeasureString(text, fnt)
+                fnt.Dispose()
             Loop Until fntdims.Width > SquareWidth Or fntdims.Height > SquareHeight
             FontSize = FontSize - 1
             ' If even size 1 does not fit, nothing is drawn and img itself is returned with no
@@ -3355,6 +3371,7 @@ Public Class EXIF
                     graphic.DrawString(text, fnt, background, CSng(T), CSng(topPos), sf)
                 End If
                 graphic.Dispose()
+                fnt.Dispose()
                 Dim propItem As Imaging.PropertyItem
                 ' Property items are copied across so the captioned image keeps its EXIF tags.
                 For Each propItem In img.PropertyItems
@@ -3410,10 +3427,10 @@ Public Class EXIF
                     Dim t As New AiSEXIFLib.ExifControl
                     t.ReadExifInfo(tempFileName)
                     t.WriteExifInfo(tempFileName)
-                    System.IO.File.Copy(tempFileName, destinationImageFileName, True)
                 Catch ex As Exception
                     MsgBox(ex.Message, MsgBoxStyle.Exclamation)
                 End Try
+                System.IO.File.Copy(tempFileName, destinationImageFileName, True)
             Else
                 imgOut.Save(destinationImageFileName, Imaging.ImageFormat.Jpeg)
                 Try
