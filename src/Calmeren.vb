@@ -91,8 +91,7 @@ Public Class Calmeren
 
         sSerialNumber = FT_Serial_Number
 
-        ' Flag 1 is the D2XX open-by-serial-number option.
-        ftStatus = FT_OpenBySerialNumber(SerialNumber, 1, ftHandle)
+        ftStatus = FT_OpenBySerialNumber(SerialNumber, FT_OPEN_BY_SERIAL_NUMBER, ftHandle)
         CheckStatus(ftStatus)
 
         iDeviceHandle = ftHandle
@@ -769,7 +768,6 @@ Public Class Calmeren
 
         Dim commandBuffer As Byte() = New Byte() {&HFF, 2, &H8C, &H8E}
         Dim response As Byte()
-        Dim locationBuffer(0 To 31) As Byte
 
         'send the command
         response = SendCommand(commandBuffer, 1250)
@@ -1044,7 +1042,6 @@ Public Class Calmeren
         Dim i As Long
         Dim byteWrite As Integer = 0
         Dim byteRead As Integer = 0
-        Dim pointerReceivedByteHandle As Long = 0
         Dim ftStatus As Integer
         Dim bytBuffer As Byte() = New Byte() {}
         Dim resultBuffer As Byte() = New Byte() {}
@@ -1115,18 +1112,13 @@ Public Class Calmeren
         Dim i As Long
         Dim byteWrite As Integer = 0
         Dim byteRead As Integer = 0
-        Dim pointerReceivedByteHandle As Integer = 0
         Dim ftStatus As Integer
         Dim bytBuffer As Byte() = New Byte() {}
         Dim resultBuffer As Byte() = New Byte() {}
         Dim rxStatus As Integer = 0
         Dim txStatus As Integer = 0
         Dim eventStatus As Integer
-        Dim startTime As DateTime
-        Dim endTime As DateTime
-        Dim totalBytesRead As Integer = 0
 
-        startTime = Now
         readCount = 0
 
         'Purge the transmit buffer
@@ -1168,9 +1160,7 @@ Public Class Calmeren
                 System.Array.Copy(bytBuffer, 0, resultBuffer, resultBuffer.Length - byteRead, byteRead)
 
                 'update the progressbar
-                totalBytesRead += byteRead
-                ' The callback receives the size of this chunk only. The running totalBytesRead is
-                ' not passed on.
+                ' The callback receives the size of this chunk only, not a running total.
                 UpdateProgress.DynamicInvoke(byteRead)
 
                 'increment the read count
@@ -1185,7 +1175,6 @@ Public Class Calmeren
 
         'sleep to keep the device happy
         Thread.Sleep(20)
-        endTime = Now
 
         Return resultBuffer
 

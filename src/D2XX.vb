@@ -6,7 +6,7 @@ Public Module D2XX
 
     Private Const FT_LIST_NUMBER_ONLY As Integer = &H80000000
     Private Const FT_LIST_BY_INDEX As Integer = &H40000000
-    Private Const FT_OPEN_BY_SERIAL_NUMBER As Integer = 1
+    Public Const FT_OPEN_BY_SERIAL_NUMBER As Integer = 1
 
     ''' <summary>
     ''' Set by GetFTDeviceCount and GetFTDeviceSerialNumber.
