@@ -230,7 +230,7 @@ Partial Public Class CalmerenLocations
                       Optional ByVal ProgressMaximum As Integer = 2000) As Boolean
     Dim newrecord() As Byte = {}
     Dim inside_record As Boolean = True
-    Dim expected_databytes As Object = 0
+    Dim expected_databytes As Integer = 0
     Dim expectingbytes As Boolean = False
     Dim expectingchecksum As Boolean = False
     Dim databytes As Byte = 0
@@ -338,7 +338,7 @@ Partial Public Class CalmerenLocations
                     prevLocation = location
                   End If
                 End If
-              Catch IInner As IndexOutOfRangeException
+              Catch ex As IndexOutOfRangeException
               End Try
               ' A record too short for the parser raises IndexOutOfRangeException and is dropped.
               ' Clearing this flag lets the scan carry on at the next delimiter.
@@ -355,17 +355,17 @@ Partial Public Class CalmerenLocations
           'and also on the last byte of the array
           If (progress_step = 0 OrElse i Mod progress_step = 0 OrElse _
               (i = (CalmerenBytes.Length - 1))) Then
-            UpdateProgressMethod.DynamicInvoke(IIf(progress_step = 0, progress_counter, progress_counter))
+            UpdateProgressMethod.DynamicInvoke(progress_counter)
             System.Threading.Thread.Sleep(0)
           End If
         End If
 
         counter += 1
       Next
-    Catch IText As Exception
+    Catch ex As Exception
       ' Any other error shows a message box and returns False. Locations already added stay in the
       ' list.
-      MsgBox(IText.Message)
+      MsgBox(ex.Message)
       successful = False
     End Try
 
@@ -494,9 +494,9 @@ Partial Public Class CalmerenLocations
       If track.Count > 0 Then
         tracks.Add(track)
       End If
-    Catch IText As Exception
+    Catch ex As Exception
       ' After an error, only tracks already closed are returned; the track being built is lost.
-      MsgBox(IText.Message)
+      MsgBox(ex.Message)
     End Try
 
     Return tracks
@@ -575,8 +575,8 @@ Partial Public Class CalmerenLocations
       'error caught here for the case that when there is no option located in
       'the first byte the value is set to 0
       stickLocations.Add(reader.ReadBytes(CType(infile.Length, Integer)), 1)
-    Catch IText As Exception
-      MsgBox(IText.Message, MsgBoxStyle.Exclamation)
+    Catch ex As Exception
+      MsgBox(ex.Message, MsgBoxStyle.Exclamation)
     Finally
       If Not infile Is Nothing Then infile.Close()
       If Not reader Is Nothing Then reader.Close()
@@ -611,8 +611,8 @@ Partial Public Class CalmerenLocations
       'error caught here for the case that when there is no option located in
       'the first byte the value is set to 0
       stickLocations.Add(reader.ReadBytes(CType(infile.Length, Integer)), 1)
-    Catch IText As Exception
-      MsgBox(IText.Message, MsgBoxStyle.Exclamation)
+    Catch ex As Exception
+      MsgBox(ex.Message, MsgBoxStyle.Exclamation)
     Finally
       If Not infile Is Nothing Then infile.Close()
       If Not reader Is Nothing Then reader.Close()
@@ -960,10 +960,6 @@ Partial Public Class CalmerenLocations
          bytes(bytes(1) + 1) = Calmeren.CheckSum(bytes) Then
         'return the number of 34 byte records we expect
         tmpBytes = New Byte(3) {}
-        tmpBytes(0) = CType(0, Byte)
-        tmpBytes(1) = CType(0, Byte)
-        tmpBytes(2) = CType(0, Byte)
-        tmpBytes(3) = CType(0, Byte)
         ' Bytes 3 to 6 hold the expected record count, read most significant byte first.
         Array.Copy(bytes, 3, tmpBytes, 0, 4)
         num_of_bytes = Me.BytesToInt(tmpBytes)
@@ -972,7 +968,7 @@ Partial Public Class CalmerenLocations
         num_of_bytes = 0
       End If
 
-    Catch IText As Exception
+    Catch ex As Exception
       'return -1 if the properties record could not be read
       num_of_bytes = -1
     End Try
