@@ -166,20 +166,13 @@ Public Class EXIF
     ''' <remarks></remarks>
     Public Shared Sub SetDateTime(ByVal sourceImageFileName As String, ByVal destinationImageFileName As String, ByVal DatePictureTaken As DateTime)
         Dim fstream As FileStream = Nothing
-        Dim eps As System.Drawing.Imaging.EncoderParameters = New System.Drawing.Imaging.EncoderParameters(1)
-        Dim codec As System.Drawing.Imaging.ImageCodecInfo = Nothing
         Dim img As Bitmap = Nothing
-        Dim enc As System.Drawing.Imaging.Encoder
         Dim tempFileName As String = ""
 
         Try
-            codec = GetEncoderInfo("image/jpeg")
             fstream = New FileStream(sourceImageFileName, FileMode.Open, FileAccess.Read)
             img = Bitmap.FromStream(fstream, False, False)
             SetDateTime(img, DatePictureTaken)
-
-            enc = System.Drawing.Imaging.Encoder.Transformation
-            eps.Param(0) = New System.Drawing.Imaging.EncoderParameter(enc, EncoderValue.TransformRotate180)
 
             ' GDI+ needs the source stream open for the life of the image, and that stream allows
             ' only shared reading. An in-place save therefore goes to a temp file first. The
@@ -512,7 +505,7 @@ Public Class EXIF
         Dim denB As Byte() = BitConverter.GetBytes(den)
 
         numB.CopyTo(rat, 0)
-        denB.CopyTo(rat, 4)
+        denB.CopyTo(rat, BYTEJUMP_LONG)
 
         Return rat
     End Function
@@ -535,15 +528,15 @@ Public Class EXIF
         Dim denB As Byte() = BitConverter.GetBytes(den)
 
         numB.CopyTo(rat, 0)
-        denB.CopyTo(rat, 4)
+        denB.CopyTo(rat, BYTEJUMP_LONG)
 
         den = 1
         num = CUInt(Math.Abs(Geodetic.getWholeMinutes()))
         numB = BitConverter.GetBytes(num)
         denB = BitConverter.GetBytes(den)
 
-        numB.CopyTo(rat, 8)
-        denB.CopyTo(rat, 12)
+        numB.CopyTo(rat, BYTEJUMP_RATIONAL)
+        denB.CopyTo(rat, BYTEJUMP_RATIONAL + BYTEJUMP_LONG)
 
         den = (10 ^ Geodetic.DecimalPlaces)
         ' Seconds are rounded to DecimalPlaces before scaling, so the numerator comes out whole:
@@ -553,8 +546,8 @@ Public Class EXIF
         numB = BitConverter.GetBytes(num)
         denB = BitConverter.GetBytes(den)
 
-        numB.CopyTo(rat, 16)
-        denB.CopyTo(rat, 20)
+        numB.CopyTo(rat, 2 * BYTEJUMP_RATIONAL)
+        denB.CopyTo(rat, 2 * BYTEJUMP_RATIONAL + BYTEJUMP_LONG)
 
         Return rat
     End Function
@@ -570,7 +563,7 @@ Public Class EXIF
         ' denominator yields 0 instead of a division. Example: 1235/10 gives 123.5. Fewer than 8
         ' bytes makes BitConverter throw.
         Dim num As UInt32 = BitConverter.ToUInt32(Rational, 0)
-        Dim den As UInt32 = BitConverter.ToUInt32(Rational, 4)
+        Dim den As UInt32 = BitConverter.ToUInt32(Rational, BYTEJUMP_LONG)
         Dim result As Double
         If den = 0 Then
             result = 0
@@ -594,18 +587,17 @@ Public Class EXIF
         ' throws.
         Dim sum As Long = 0
         Dim bytes(7) As Byte
-        Dim i As Integer
 
         'Get degrees
-        Array.Copy(Rational, 0, bytes, 0, 8)
+        Array.Copy(Rational, 0, bytes, 0, BYTEJUMP_RATIONAL)
         sum += GetRationalVal(bytes) * 600000
 
         'get minutes
-        Array.Copy(Rational, 8, bytes, 0, 8)
+        Array.Copy(Rational, BYTEJUMP_RATIONAL, bytes, 0, BYTEJUMP_RATIONAL)
         sum += GetRationalVal(bytes) * 10000
 
         'get seconds
-        Array.Copy(Rational, 16, bytes, 0, 8)
+        Array.Copy(Rational, 2 * BYTEJUMP_RATIONAL, bytes, 0, BYTEJUMP_RATIONAL)
         ' 1000/6 per second keeps the same unit: 15 s adds 2500, but 1 s is 166.67 and is rounded
         ' to a whole number when added to the Long sum.
         sum += GetRationalVal(bytes) * 1000 / 6
@@ -1237,9 +1229,9 @@ Public Class EXIF
         val = GetBytes(GPSDateTime.Hour, 0)
         val.CopyTo(imgValue, 0)
         val = GetBytes(GPSDateTime.Minute, 0)
-        val.CopyTo(imgValue, 1 * 8)
+        val.CopyTo(imgValue, 1 * BYTEJUMP_RATIONAL)
         val = GetBytes(GPSDateTime.Second, 0)
-        val.CopyTo(imgValue, 2 * 8)
+        val.CopyTo(imgValue, 2 * BYTEJUMP_RATIONAL)
 
         propItem.Len = imgValue.Length
         propItem.Type = PropertyTagType.Rational
@@ -1266,19 +1258,19 @@ Public Class EXIF
         Dim hours, minutes As Integer
 
         'Get hours
-        Array.Copy(Rational, 0, bytes, 0, 8)
+        Array.Copy(Rational, 0, bytes, 0, BYTEJUMP_RATIONAL)
         hours = Math.Floor(GetRationalVal(bytes))
         ' sum is an Integer, so each fractional contribution is rounded to a whole number as it is
         ' added.
         sum += (GetRationalVal(bytes) - hours) * 3600 'add hour fraction
 
         'get minutes
-        Array.Copy(Rational, 8, bytes, 0, 8)
+        Array.Copy(Rational, BYTEJUMP_RATIONAL, bytes, 0, BYTEJUMP_RATIONAL)
         minutes = Math.Floor(GetRationalVal(bytes))
         sum += (GetRationalVal(bytes) - minutes) * 60 'add minute fraction
 
         'get seconds
-        Array.Copy(Rational, 16, bytes, 0, 8)
+        Array.Copy(Rational, 2 * BYTEJUMP_RATIONAL, bytes, 0, BYTEJUMP_RATIONAL)
         sum += Math.Floor(GetRationalVal(bytes))
 
         Return New DateTime(Year(DateTime.MinValue), Month(DateTime.MinValue), Day(DateTime.MinValue), hours, minutes, sum)
@@ -1685,19 +1677,6 @@ Public Class EXIF
         img.SetPropertyItem(propItem)
     End Sub
 
-
-    ''' <summary>
-    ''' Returns the first encoder whose MIME type matches exactly, or Nothing if none does.
-    ''' </summary>
-    Private Shared Function GetEncoderInfo(ByVal mimeType As String) As ImageCodecInfo
-        Dim j As Integer
-        Dim encoders As ImageCodecInfo()
-        encoders = ImageCodecInfo.GetImageEncoders()
-        For j = 0 To encoders.Length - 1
-            If encoders(j).MimeType = mimeType Then Return encoders(j)
-        Next j
-        Return Nothing
-    End Function
 
     ''' <summary>
     ''' Gets the EXIF GPS Track Ref value
@@ -2831,15 +2810,11 @@ Public Class EXIF
     ''' <remarks></remarks>
     Public Shared Sub SetGPSAttributes(ByVal sourceImageFileName As String, ByVal destinationImageFileName As String, ByVal location As CalmerenLocation, Optional ByVal SetImgDirection As Boolean = False, Optional ByVal AddWatermark As Boolean = False, Optional ByVal imgLogo As Image = Nothing, Optional ByVal WatermarkPosition As LocationWatermarkPosition = LocationWatermarkPosition.Bottom, Optional ByVal LogoPosition As LogoWatermarkPosition = LogoWatermarkPosition.BottomRight)
         Dim fstream As FileStream = Nothing
-        Dim eps As System.Drawing.Imaging.EncoderParameters = New System.Drawing.Imaging.EncoderParameters(1)
-        Dim codec As System.Drawing.Imaging.ImageCodecInfo = Nothing
         Dim img As Bitmap = Nothing
         Dim imgSource As Bitmap = Nothing
-        Dim enc As System.Drawing.Imaging.Encoder
         Dim tempFileName As String = ""
 
         Try
-            codec = GetEncoderInfo("image/jpeg")
             fstream = New FileStream(sourceImageFileName, FileMode.Open, FileAccess.Read)
             img = Bitmap.FromStream(fstream, False, False)
             imgSource = img
@@ -2875,9 +2850,6 @@ Public Class EXIF
             ' Tags are set after the caption and logo steps, on the bitmap that is saved.
             SetGPSAttributes(img, location, SetImgDirection)
 
-            enc = System.Drawing.Imaging.Encoder.Transformation
-            eps.Param(0) = New System.Drawing.Imaging.EncoderParameter(enc, EncoderValue.TransformRotate180)
-
             If sourceImageFileName = destinationImageFileName Then
                 tempFileName = My.Computer.FileSystem.GetTempFileName
                 ' Saved as JPEG whatever the source format. The stream and bitmap are released
@@ -2888,16 +2860,16 @@ Public Class EXIF
                 img.Dispose()
                 ' ExifControl reads and rewrites the saved temp file before the copy, so the copy
                 ' carries that rewrite.
-                Dim O As New AiSEXIFLib.ExifControl
-                O.ReadExifInfo(tempFileName)
-                O.WriteExifInfo(tempFileName)
+                Dim exifControl As New AiSEXIFLib.ExifControl
+                exifControl.ReadExifInfo(tempFileName)
+                exifControl.WriteExifInfo(tempFileName)
                 System.IO.File.Copy(tempFileName, destinationImageFileName, True)
             Else
                 img.Save(destinationImageFileName, Imaging.ImageFormat.Jpeg)
-                Dim O As New AiSEXIFLib.ExifControl
+                Dim exifControl As New AiSEXIFLib.ExifControl
                 ' ExifControl runs only after GDI+ has finished writing the destination file.
-                O.ReadExifInfo(destinationImageFileName)
-                O.WriteExifInfo(destinationImageFileName)
+                exifControl.ReadExifInfo(destinationImageFileName)
+                exifControl.WriteExifInfo(destinationImageFileName)
 
             End If
         Catch ex As Exception
@@ -2931,15 +2903,11 @@ Public Class EXIF
     ''' <remarks></remarks>
     Public Shared Sub SetGPSAttributesTIFF(ByVal sourceImageFileName As String, ByVal destinationImageFileName As String, ByVal location As CalmerenLocation, Optional ByVal SetImgDirection As Boolean = False, Optional ByVal AddWatermark As Boolean = False, Optional ByVal imgLogo As Image = Nothing, Optional ByVal WatermarkPosition As LocationWatermarkPosition = LocationWatermarkPosition.Bottom, Optional ByVal LogoPosition As LogoWatermarkPosition = LogoWatermarkPosition.BottomRight)
         Dim fstream As FileStream = Nothing
-        Dim eps As System.Drawing.Imaging.EncoderParameters = New System.Drawing.Imaging.EncoderParameters(1)
-        Dim codec As System.Drawing.Imaging.ImageCodecInfo = Nothing
         Dim img As Bitmap = Nothing
         Dim imgSource As Bitmap = Nothing
-        Dim enc As System.Drawing.Imaging.Encoder
         Dim tempFileName As String = ""
 
         Try
-            codec = GetEncoderInfo("image/jpeg")
             fstream = New FileStream(sourceImageFileName, FileMode.Open, FileAccess.Read)
             img = Bitmap.FromStream(fstream, False, False)
             imgSource = img
@@ -2970,24 +2938,21 @@ Public Class EXIF
 
             SetGPSAttributes(img, location, SetImgDirection)
 
-            enc = System.Drawing.Imaging.Encoder.Transformation
-            eps.Param(0) = New System.Drawing.Imaging.EncoderParameter(enc, EncoderValue.TransformRotate180)
-
             If sourceImageFileName = destinationImageFileName Then
                 tempFileName = My.Computer.FileSystem.GetTempFileName
                 img.Save(tempFileName, Imaging.ImageFormat.Tiff)
                 fstream.Close()
                 fstream.Dispose()
                 img.Dispose()
-                Dim O As New AiSEXIFLib.ExifControl
-                O.ReadExifInfo(tempFileName)
-                O.WriteExifInfo(tempFileName)
+                Dim exifControl As New AiSEXIFLib.ExifControl
+                exifControl.ReadExifInfo(tempFileName)
+                exifControl.WriteExifInfo(tempFileName)
                 System.IO.File.Copy(tempFileName, destinationImageFileName, True)
             Else
                 img.Save(destinationImageFileName, Imaging.ImageFormat.Tiff)
-                Dim O As New AiSEXIFLib.ExifControl
-                O.ReadExifInfo(destinationImageFileName)
-                O.WriteExifInfo(destinationImageFileName)
+                Dim exifControl As New AiSEXIFLib.ExifControl
+                exifControl.ReadExifInfo(destinationImageFileName)
+                exifControl.WriteExifInfo(destinationImageFileName)
 
             End If
         Catch ex As Exception
@@ -3092,7 +3057,7 @@ Public Class EXIF
         Dim img As Image = Nothing
         Dim newimage As Image = Nothing
         Dim success As Boolean = False
-        Dim O As New AiSEXIFLib.ExifControl
+        Dim exifControl As New AiSEXIFLib.ExifControl
 
         Try
             'Create FileStream and Image from the image file
@@ -3119,8 +3084,8 @@ Public Class EXIF
 
                 newimage.Save(DestinationImageFileName, Imaging.ImageFormat.Jpeg)
                 ' ExifControl runs on the finished JPEG, after GDI+ has written it.
-                O.ReadExifInfo(DestinationImageFileName)
-                O.WriteExifInfo(DestinationImageFileName)
+                exifControl.ReadExifInfo(DestinationImageFileName)
+                exifControl.WriteExifInfo(DestinationImageFileName)
                 success = True
             End If
         Catch ex As Exception
@@ -3208,23 +3173,16 @@ Public Class EXIF
     ''' <remarks></remarks>
     Public Shared Sub WatermarkImage(ByVal sourceImageFileName As String, ByVal destinationImageFileName As String, ByVal location As CalmerenLocation, ByVal SetImgDirection As Boolean, ByVal Position As LocationWatermarkPosition)
         Dim fstream As FileStream = Nothing
-        Dim eps As System.Drawing.Imaging.EncoderParameters = New System.Drawing.Imaging.EncoderParameters(1)
-        Dim codec As System.Drawing.Imaging.ImageCodecInfo = Nothing
         Dim img As Bitmap = Nothing
         Dim imgOut As Bitmap = Nothing
-        Dim enc As System.Drawing.Imaging.Encoder
         Dim tempFileName As String = ""
 
 
         Try
-            codec = GetEncoderInfo("image/jpeg")
             fstream = New FileStream(sourceImageFileName, FileMode.Open, FileAccess.Read)
             img = Bitmap.FromStream(fstream, False, False)
 
             imgOut = WatermarkImage(img, location, SetImgDirection, Position)
-
-            enc = System.Drawing.Imaging.Encoder.Transformation
-            eps.Param(0) = New System.Drawing.Imaging.EncoderParameter(enc, EncoderValue.TransformRotate180)
 
             If sourceImageFileName = destinationImageFileName Then
                 tempFileName = My.Computer.FileSystem.GetTempFileName
@@ -3237,9 +3195,9 @@ Public Class EXIF
                 Try
                     ' ExifControl errors are shown in a message box and not rethrown. The
                     ' captioned copy still goes over the destination.
-                    Dim t As New AiSEXIFLib.ExifControl
-                    t.ReadExifInfo(tempFileName)
-                    t.WriteExifInfo(tempFileName)
+                    Dim exifControl As New AiSEXIFLib.ExifControl
+                    exifControl.ReadExifInfo(tempFileName)
+                    exifControl.WriteExifInfo(tempFileName)
                 Catch ex As Exception
                     MsgBox(ex.Message, MsgBoxStyle.Exclamation)
                 End Try
@@ -3249,9 +3207,9 @@ Public Class EXIF
                 Try
                     ' Errors are shown and not rethrown, and the JPEG saved just above stays in
                     ' place.
-                    Dim t As New AiSEXIFLib.ExifControl
-                    t.ReadExifInfo(destinationImageFileName)
-                    t.WriteExifInfo(destinationImageFileName)
+                    Dim exifControl As New AiSEXIFLib.ExifControl
+                    exifControl.ReadExifInfo(destinationImageFileName)
+                    exifControl.WriteExifInfo(destinationImageFileName)
                 Catch ex As Exception
                     MsgBox(ex.Message, MsgBoxStyle.Exclamation)
                 End Try
@@ -3306,7 +3264,7 @@ Public Class EXIF
         Dim PaddingBottom As Double = 0.06
         Dim text As String = ""
         Dim sf As New StringFormat
-        Dim T As Double
+        Dim textCenterX As Double
         Dim topPos As Double
 
         sf.Alignment = StringAlignment.Center
@@ -3347,12 +3305,12 @@ Public Class EXIF
                 ' Measured again with SquareWidth as the wrap width; this height sizes the band
                 ' and is the value stored in Tag.
                 fntdims = graphic.MeasureString(text, fnt, SquareWidth)
-                Dim background As SolidBrush = New SolidBrush(Color.FromArgb(CInt(255), 255, 255, 255))
-                Dim backgroundShadow As SolidBrush = New SolidBrush(Color.FromArgb(CInt(255), 0, 0, 0))
+                Dim background As SolidBrush = New SolidBrush(Color.FromArgb(255, 255, 255, 255))
+                Dim backgroundShadow As SolidBrush = New SolidBrush(Color.FromArgb(255, 0, 0, 0))
                 Dim brush As New SolidBrush(System.Drawing.Color.DarkSlateGray)
                 ' StringAlignment.Center centers each line on the given x, so the text is anchored
                 ' at half the image width.
-                T = img.Width / 2
+                textCenterX = img.Width / 2
                 topPos = img.Height - PaddingTop - fntdims.Height
 
                 ' Drawing order: the photo first, then the translucent band (alpha 110 of
@@ -3360,15 +3318,15 @@ Public Class EXIF
                 ' text. Each layer must come after the one it covers.
                 graphic.DrawImage(img, New Rectangle(0, 0, img.Width, img.Height), 0, 0, img.Width, img.Height, GraphicsUnit.Pixel)
                 If Position = LocationWatermarkPosition.Top Then
-                    graphic.FillRectangle(New SolidBrush(Color.FromArgb(CInt(110), CInt(brush.Color.R), CInt(brush.Color.G), CInt(brush.Color.B))), CSng(0), CSng(0), CSng(img.Width), CSng(fntdims.Height))
-                    graphic.DrawString(text, fnt, backgroundShadow, CSng(T + 1), CSng(1), sf)
-                    graphic.DrawString(text, fnt, background, CSng(T), CSng(0), sf)
+                    graphic.FillRectangle(New SolidBrush(Color.FromArgb(110, brush.Color.R, brush.Color.G, brush.Color.B)), CSng(0), CSng(0), CSng(img.Width), CSng(fntdims.Height))
+                    graphic.DrawString(text, fnt, backgroundShadow, CSng(textCenterX + 1), CSng(1), sf)
+                    graphic.DrawString(text, fnt, background, CSng(textCenterX), CSng(0), sf)
                 Else
                     ' The band's top is image height minus text height, the same line as topPos
                     ' because PaddingTop is 0.
-                    graphic.FillRectangle(New SolidBrush(Color.FromArgb(CInt(110), CInt(brush.Color.R), CInt(brush.Color.G), CInt(brush.Color.B))), CSng(0), CSng(img.Height - fntdims.Height), CSng(img.Width), CSng(fntdims.Height))
-                    graphic.DrawString(text, fnt, backgroundShadow, CSng(T + 1), CSng(topPos + 1), sf)
-                    graphic.DrawString(text, fnt, background, CSng(T), CSng(topPos), sf)
+                    graphic.FillRectangle(New SolidBrush(Color.FromArgb(110, brush.Color.R, brush.Color.G, brush.Color.B)), CSng(0), CSng(img.Height - fntdims.Height), CSng(img.Width), CSng(fntdims.Height))
+                    graphic.DrawString(text, fnt, backgroundShadow, CSng(textCenterX + 1), CSng(topPos + 1), sf)
+                    graphic.DrawString(text, fnt, background, CSng(textCenterX), CSng(topPos), sf)
                 End If
                 graphic.Dispose()
                 fnt.Dispose()
@@ -3398,22 +3356,15 @@ Public Class EXIF
     ''' <remarks></remarks>
     Public Shared Sub WatermarkImageLogo(ByVal sourceImageFileName As String, ByVal destinationImageFileName As String, ByVal sourceImage As Image, Optional ByVal pixelsFromPosition As Integer = 0, Optional ByVal Position As LogoWatermarkPosition = LogoWatermarkPosition.BottomRight)
         Dim fstream As FileStream = Nothing
-        Dim eps As System.Drawing.Imaging.EncoderParameters = New System.Drawing.Imaging.EncoderParameters(1)
-        Dim codec As System.Drawing.Imaging.ImageCodecInfo = Nothing
         Dim img As Bitmap = Nothing
         Dim imgOut As Bitmap = Nothing
-        Dim enc As System.Drawing.Imaging.Encoder
         Dim tempFileName As String = ""
 
         Try
-            codec = GetEncoderInfo("image/jpeg")
             fstream = New FileStream(sourceImageFileName, FileMode.Open, FileAccess.Read)
             img = Bitmap.FromStream(fstream, False, False)
 
             imgOut = WatermarkImageLogo(img, sourceImage, pixelsFromPosition, Position)
-
-            enc = System.Drawing.Imaging.Encoder.Transformation
-            eps.Param(0) = New System.Drawing.Imaging.EncoderParameter(enc, EncoderValue.TransformRotate180)
 
             If sourceImageFileName = destinationImageFileName Then
                 tempFileName = My.Computer.FileSystem.GetTempFileName
@@ -3424,9 +3375,9 @@ Public Class EXIF
                 img.Dispose()
                 'Attach the exif properties onto the image
                 Try
-                    Dim t As New AiSEXIFLib.ExifControl
-                    t.ReadExifInfo(tempFileName)
-                    t.WriteExifInfo(tempFileName)
+                    Dim exifControl As New AiSEXIFLib.ExifControl
+                    exifControl.ReadExifInfo(tempFileName)
+                    exifControl.WriteExifInfo(tempFileName)
                 Catch ex As Exception
                     MsgBox(ex.Message, MsgBoxStyle.Exclamation)
                 End Try
@@ -3434,9 +3385,9 @@ Public Class EXIF
             Else
                 imgOut.Save(destinationImageFileName, Imaging.ImageFormat.Jpeg)
                 Try
-                    Dim t As New AiSEXIFLib.ExifControl
-                    t.ReadExifInfo(destinationImageFileName)
-                    t.WriteExifInfo(destinationImageFileName)
+                    Dim exifControl As New AiSEXIFLib.ExifControl
+                    exifControl.ReadExifInfo(destinationImageFileName)
+                    exifControl.WriteExifInfo(destinationImageFileName)
                 Catch ex As Exception
                     MsgBox(ex.Message, MsgBoxStyle.Exclamation)
                 End Try
